@@ -388,7 +388,7 @@ Public NotInheritable Class ZalvinorAlprApi
     End Function
 
     Public Function shutdown(id As Integer) As Integer
-        ocrShutdown(id)
+        Return ocrShutdown(id)
     End Function
 
     ''' <summary>
@@ -599,11 +599,11 @@ Public NotInheritable Class ZalvinorAlprApi
     End Function
 
     Public Function enable_motion_detection(id As Integer, b_enable As Boolean) As Integer
-        ocrEnableMotionDetection(id, bool_to_int(b_enable))
+        Return ocrEnableMotionDetection(id, bool_to_int(b_enable))
     End Function
 
     Public Function enable_multiple_countries_balance(id As Integer, b_enable As Boolean) As Integer
-        ocrEnableMultipleCountriesBalance(id, bool_to_int(b_enable))
+        Return ocrEnableMultipleCountriesBalance(id, bool_to_int(b_enable))
     End Function
 
     Public Function ocr_filter_plate_result_by_vehicle_direction(id As Integer, moving_away As Boolean, moving_approaching As Boolean, moving_unknown As Boolean) As Integer

@@ -538,13 +538,36 @@ Public Class ZalvinorEventPlateInfo
         _time_stamp_frame = src_object._time_stamp_frame
         _time_counter = src_object._time_counter
 
-        ' The copy shares the same plate, image and analytics objects as the source, so
-        ' changes made through either event show in both. Clone a nested object explicitly if
-        ' it must be independent.
-        _plate_info = src_object._plate_info
-        _image_info = src_object._image_info
-        _analytics_info = src_object._analytics_info
+        ' The nested objects are cloned too, so the copy shares no array or buffer with the
+        ' source. A nested object that is Nothing stays Nothing.
+        If src_object._plate_info IsNot Nothing Then _plate_info = New ZalvinorPlateInfo(src_object._plate_info)
+        If src_object._image_info IsNot Nothing Then _image_info = New ZalvinorImageInfo(src_object._image_info)
+        If src_object._analytics_info IsNot Nothing Then _analytics_info = New ZalvinorAnalytics(src_object._analytics_info)
     End Sub
+End Class
+
+''' <summary>
+''' One licence record as the engine reports it: four values. The constructor keeps its own
+''' copy of the first four, because get_license_status passes the same array for every record.
+''' </summary>
+Public Class LicenseStatus
+
+    '' private members
+    Private _status(3) As Integer
+
+    '' public constructors
+    Public Sub New(ByVal arr_status As Integer())
+        MyBase.New()
+
+        Array.Copy(arr_status, _status, 4)
+    End Sub
+
+    '' public properties
+    Public ReadOnly Property Status() As Integer()
+        Get
+            Return _status
+        End Get
+    End Property
 End Class
 
 ''' <summary>
