@@ -56,7 +56,7 @@ enum { FMT_GRAY8, FMT_RGB, FMT_BMP24, FMT_JPEG, FMT_UYVY, FMT_YUY2, FMT_NV12, FM
 typedef struct { int w, h; uint8_t *rgb, *gray; } frame_t;
 
 /* One symbol that tesseract read, or a separator: ' ' between words, '\n' between lines. */
-typedef struct { char ch; int x0, y0, x1, y1; float conf; } sym_t;
+typedef struct { char ch; int x0, y0, x1, y1; float conf, word_conf; } sym_t;
 
 int frame_raw_size(int fmt, int w, int h);
 int frame_decode(int fmt, const uint8_t *data, int len, int w, int h, frame_t *f);

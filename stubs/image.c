@@ -152,12 +152,50 @@ TessBaseAPI *ocr_open(void)
     return api;
 }
 
+/* A copy of the gray frame with all but the boxes of its bright regions (gray above the frame's
+ * mean, 8 by 8 pixels or more, 4-connected) painted white: dark scenery around a plate would
+ * otherwise be taken for a page of text. */
+static uint8_t *bright_regions(const frame_t *f)
+{
+    int w = f->w, *stack = malloc(sizeof(int) * f->w * f->h);
+    unsigned n = (unsigned)(f->w * f->h);
+    uint8_t *seen = calloc(n, 1), *out = malloc(n);
+    long sum = 0;
+    for (unsigned i = 0; i < n; i++) sum += f->gray[i];
+    int t = (int)(sum / n);
+    memset(out, 255, n);
+    for (int i = 0; i < (int)n; i++) {
+        if (seen[i] || f->gray[i] <= t) continue;
+        int top = 0, x0 = w, y0 = f->h, x1 = -1, y1 = -1;
+        stack[top++] = i;
+        seen[i] = 1;
+        while (top) {
+            int p = stack[--top], x = p % w, y = p / w;
+            if (x < x0) x0 = x;
+            if (x > x1) x1 = x;
+            if (y < y0) y0 = y;
+            if (y > y1) y1 = y;
+            int next[4] = { x > 0 ? p - 1 : -1, x < w - 1 ? p + 1 : -1, p - w, p + w };
+            for (int k = 0; k < 4; k++)
+                if (next[k] >= 0 && next[k] < (int)n && !seen[next[k]] && f->gray[next[k]] > t) {
+                    seen[next[k]] = 1;
+                    stack[top++] = next[k];
+                }
+        }
+        if (x1 - x0 >= 7 && y1 - y0 >= 7)
+            for (int y = y0; y <= y1; y++) memcpy(out + y * w + x0, f->gray + y * w + x0, x1 - x0 + 1);
+    }
+    free(stack); free(seen);
+    return out;
+}
+
 /* Reads the gray frame; returns the number of entries in *out (symbols and separators). */
 int ocr_read(TessBaseAPI *api, const frame_t *f, sym_t **out)
 {
     int n = 0, cap = 64;
     sym_t *s = malloc(cap * sizeof *s);
-    TessBaseAPISetImage(api, f->gray, f->w, f->h, 1, f->w);
+    uint8_t *page = bright_regions(f);
+    TessBaseAPISetImage(api, page, f->w, f->h, 1, f->w);
     TessBaseAPISetSourceResolution(api, 70);
     if (TessBaseAPIRecognize(api, NULL) == 0) {
         TessResultIterator *it = TessBaseAPIGetIterator(api);
@@ -169,12 +207,14 @@ int ocr_read(TessBaseAPI *api, const frame_t *f, sym_t **out)
                 if (n + 2 > cap) s = realloc(s, (cap *= 2) * sizeof *s);
                 if (n && TessPageIteratorIsAtBeginningOf(pit, RIL_TEXTLINE)) s[n++] = (sym_t){ '\n' };
                 else if (n && TessPageIteratorIsAtBeginningOf(pit, RIL_WORD)) s[n++] = (sym_t){ ' ' };
-                s[n++] = (sym_t){ t[0], x0, y0, x1 - 1, y1 - 1, TessResultIteratorConfidence(it, RIL_SYMBOL) };
+                s[n++] = (sym_t){ t[0], x0, y0, x1 - 1, y1 - 1, TessResultIteratorConfidence(it, RIL_SYMBOL),
+                                  TessResultIteratorConfidence(it, RIL_WORD) };
             }
             TessDeleteText(t);
         } while (TessResultIteratorNext(it, RIL_SYMBOL));
         TessResultIteratorDelete(it);
     }
+    free(page);
     *out = s;
     return n;
 }
