@@ -313,15 +313,10 @@ static int find(int id, int fmt, const uint8_t *src, int len, int w, int h, int6
     int still = in->motion && same_shape && diff / (f.w * f.h) < 1.0;
     free(in->prev);
     in->prev = f.gray; in->prev_w = f.w; in->prev_h = f.h;
-    f.gray = NULL;
     in->nplates = 0;
     sym_t *s = NULL;
-    int n = 0;
-    if (!still) {
-        frame_t g = f;
-        g.gray = in->prev;
-        n = ocr_read(in->api, &g, &s);
-    }
+    int n = still ? 0 : ocr_read(in->api, &f, &s);
+    f.gray = NULL;   /* kept as the previous frame */
     for (int i = 0; i < n && in->nplates < MAX_PLATES;) {
         int j = i, ok = 1, box[4] = { 1 << 30, 1 << 30, -1, -1 };
         double heights = 0;
