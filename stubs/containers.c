@@ -105,10 +105,7 @@ static int find_codes(int fmt, const uint8_t *src, int len, int w, int h)
             c.container_code[k] = q->ch;
             heights += q->y1 - q->y0 + 1;
             conf += q->conf;
-            if (q->x0 < box[0]) box[0] = q->x0;
-            if (q->y0 < box[1]) box[1] = q->y0;
-            if (q->x1 > box[2]) box[2] = q->x1;
-            if (q->y1 > box[3]) box[3] = q->y1;
+            box_add(box, q);
         }
         if (heights / 11 < eng.min_h || heights / 11 > eng.max_h) continue;
         if (eng.roi_n && !frame_inside((box[0] + box[2]) / 2, (box[1] + box[3]) / 2, eng.roi, eng.roi_n)) continue;

@@ -58,6 +58,15 @@ typedef struct { int w, h; uint8_t *rgb, *gray; } frame_t;
 /* One symbol that tesseract read, or a separator: ' ' between words, '\n' between lines. */
 typedef struct { char ch; int x0, y0, x1, y1; float conf, word_conf; } sym_t;
 
+/* Grows box (x0, y0, x1, y1; start it at { 1 << 30, 1 << 30, -1, -1 }) to take in q. */
+static inline void box_add(int *box, const sym_t *q)
+{
+    if (q->x0 < box[0]) box[0] = q->x0;
+    if (q->y0 < box[1]) box[1] = q->y0;
+    if (q->x1 > box[2]) box[2] = q->x1;
+    if (q->y1 > box[3]) box[3] = q->y1;
+}
+
 int frame_raw_size(int fmt, int w, int h);
 int frame_decode(int fmt, const uint8_t *data, int len, int w, int h, frame_t *f);
 int frame_rotate(frame_t *f, int code);

@@ -327,10 +327,7 @@ static int find(int id, int fmt, const uint8_t *src, int len, int w, int h, int6
             if (!isalnum((unsigned char)s[j].ch) || j - i >= STR - 1) ok = 0;
             else number[j - i] = s[j].ch, p.character_read_confidence[j - i] = s[j].conf;
             heights += s[j].y1 - s[j].y0 + 1;
-            if (s[j].x0 < box[0]) box[0] = s[j].x0;
-            if (s[j].y0 < box[1]) box[1] = s[j].y0;
-            if (s[j].x1 > box[2]) box[2] = s[j].x1;
-            if (s[j].y1 > box[3]) box[3] = s[j].y1;
+            box_add(box, &s[j]);
         }
         int len_word = j - i;
         double avg_h = len_word ? heights / len_word : 0, conf = len_word ? s[i].word_conf : 0;
