@@ -84,16 +84,9 @@ EXPORT int ocrContainerShutdown(void)
     return 1;
 }
 
-static int find_codes(int fmt, const uint8_t *src, int len, int w, int h)
+/* Adds the codes among the n symbols that tesseract read to eng.codes. */
+static void collect_codes(const sym_t *s, int n)
 {
-    frame_t f;
-    sym_t *s;
-    double start = now_ms();
-    if (!eng.running) return -1;
-    if (frame_decode(fmt, src, len, w, h, &f) < 0) return -2;
-    frame_rotate(&f, eng.rotation);
-    int n = ocr_read(eng.api, &f, &s);
-    eng.ncodes = 0;
     for (int i = 0; i < n && eng.ncodes < MAX_CODES; i++) {
         int idx[11], end = match_code(s, n, i, idx);
         if (!end) continue;
@@ -127,7 +120,25 @@ static int find_codes(int fmt, const uint8_t *src, int len, int w, int h)
         eng.codes[eng.ncodes++] = c;
         i = end;
     }
-    free(s);
+}
+
+static int find_codes(int fmt, const uint8_t *src, int len, int w, int h)
+{
+    frame_t f;
+    sym_t *s;
+    double start = now_ms();
+    if (!eng.running) return -1;
+    if (frame_decode(fmt, src, len, w, h, &f) < 0) return -2;
+    frame_rotate(&f, eng.rotation);
+    eng.ncodes = 0;
+    /* A frame that gives no code is read once more as its negative, for a light code on a dark container. */
+    for (int pass = 0; pass < 2 && !eng.ncodes; pass++) {
+        if (pass)
+            for (int i = 0; i < f.w * f.h; i++) f.gray[i] = 255 - f.gray[i];
+        int n = ocr_read(eng.api, &f, &s);
+        collect_codes(s, n);
+        free(s);
+    }
     frame_free(&f);
     eng.read_ms = now_ms() - start;
     return eng.ncodes;

@@ -47,6 +47,12 @@ Public Class ContainerTests
                        Assert.Equal({1, 1, 1, 1, 1}, raw)
                        Assert.Equal("CSQU3054383", Api.get_container_info().ContainerCode)
                        Assert.Equal(1, Api.get_container_num_codes_read())
+                       ' The negative frame: a light code on a dark container.
+                       Assert.Equal(1, Api.read_containers_rgb(W, H, rgb.Select(Function(v) CByte(255 - v)).ToArray()))
+                       info = Api.get_container_info()
+                       Assert.Equal({"CSQU3054383", "22G1"}, {info.ContainerCode, info.SizeTypeCode})
+                       Assert.Equal(1, info.ConfidenceCorrectCode)
+                       Assert.Equal(box, info.CodesBoundingBox)
                    End Sub)
     End Sub
 
