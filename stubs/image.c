@@ -5,10 +5,12 @@
  * Numbers this stand-in chooses:
  *  - formats by integer: 0 GRAY8, 1 RGB (R, G, B bytes), 2 BMP24 and 3 JPEG (encoded, by their
  *    byte length), 4 UYVY (U Y0 V Y1), 5 YUY2 (Y0 U Y1 V), 6 NV12 (Y plane, then U V pairs),
- *    7 I420 (Y, U, V planes), 8 BAYER_RGGB (R G / G B cells). Chroma covers 2x1 (packed) or
- *    2x2 (planar) pixels, with (w + 1) / 2 and (h + 1) / 2 samples; YUV is full range
- *    (JFIF): R = Y + 1.402 (V - 128), G = Y - 0.344 (U - 128) - 0.714 (V - 128),
- *    B = Y + 1.772 (U - 128). Gray is (77 R + 150 G + 29 B) / 256.
+ *    7 I420 (Y, U, V planes), 8 BAYER_RGGB (R G / G B cells; each pixel keeps its own sample
+ *    and takes each other colour as the mean of that colour's samples among its 3x3 neighbours
+ *    in the frame). Chroma covers 2x1 (packed) or 2x2 (planar) pixels, with (w + 1) / 2 and
+ *    (h + 1) / 2 samples; YUV is full range (JFIF): R = Y + 1.402 (V - 128),
+ *    G = Y - 0.344 (U - 128) - 0.714 (V - 128), B = Y + 1.772 (U - 128). Gray is
+ *    (77 R + 150 G + 29 B) / 256.
  *  - rotation codes: 0 none, 1, 2, 3 = 90, 180, 270 degrees clockwise; others are refused.
  *  - colours are 0xRRGGBB; watermark text_position 0 is a band at the top of the output,
  *    1 at the bottom; the band is font_size pixels high, drawn after rotation, the text in
@@ -92,11 +94,15 @@ int frame_decode(int fmt, const uint8_t *d, int len, int w, int h, frame_t *f)
             case FMT_YUY2: q = d + 4 * (y * cw + x / 2); put_yuv(p, q[2 * (x & 1)], q[1], q[3]); break;
             case FMT_NV12: q = d + w * h + 2 * (y / 2 * cw + x / 2); put_yuv(p, d[y * w + x], q[0], q[1]); break;
             case FMT_I420: q = d + w * h + y / 2 * cw + x / 2; put_yuv(p, d[y * w + x], q[0], q[cw * ch]); break;
-            case FMT_BAYER_RGGB: {
-                int x0 = x & ~1, y0 = y & ~1, x1 = x0 + 1 < w ? x0 + 1 : x0, y1 = y0 + 1 < h ? y0 + 1 : y0;
-                p[0] = d[y0 * w + x0];
-                p[1] = (uint8_t)((d[y0 * w + x1] + d[y1 * w + x0] + 1) / 2);
-                p[2] = d[y1 * w + x1];
+            case FMT_BAYER_RGGB: {   /* the colour of sample (u, v) is (u & 1) + (v & 1): 0 R, 1 G, 2 B */
+                int sum[3] = { 0 }, cnt[3] = { 0 }, own = (x & 1) + (y & 1);
+                for (int v = y - 1; v <= y + 1; v++)
+                    for (int u = x - 1; u <= x + 1; u++)
+                        if (u >= 0 && u < w && v >= 0 && v < h) {
+                            sum[(u & 1) + (v & 1)] += d[v * w + u];
+                            cnt[(u & 1) + (v & 1)]++;
+                        }
+                for (int c = 0; c < 3; c++) p[c] = c == own ? d[y * w + x] : cnt[c] ? (sum[c] + cnt[c] / 2) / cnt[c] : 0;
                 break;
             }
             }

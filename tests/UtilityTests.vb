@@ -74,6 +74,10 @@ Public Class UtilityTests
         Dim outside = ZallaTixApi.util_get_image_region_rgb(Image(RGB_FORMAT, frame, 40, 30), {30, 20, 40, 29})
         Assert.Equal(0, outside.ImageSize)
         Assert.Null(outside.ImageData)
+        ' A Bayer frame, 200 left of column 3 and 0 from it: beside the edge, each colour is the mean of its neighbours.
+        Dim bayer = Enumerable.Range(0, 32).Select(Function(i) CByte(If(i Mod 8 < 3, 200, 0))).ToArray()
+        Dim decoded = ZallaTixApi.util_get_image_region_rgb(Image(ZalvinorImageInfo.OcrImageFormat.IMAVE_BAYER_RGGB, bayer, 8, 4), {0, 0, 7, 3})
+        Assert.Equal({100, 50, 0}, Pixel(decoded, 3, 1))
     End Sub
 
     <Fact>
