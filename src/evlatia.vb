@@ -670,7 +670,7 @@ Public NotInheritable Class ZalvinorAlprApi
 
         Marshal.FreeHGlobal(ptr_analytics_info)
 
-        If status >= 0 Then
+        If status = 1 Then
             Me.marshall_analytics_to_public(analytics_info, analytics_raw)
         End If
 

@@ -383,12 +383,11 @@ Public Class ZalvinorImageInfo
         Set(ByVal value As Byte())
             If Not value Is Nothing Then
                 If Me._image Is Nothing Then
-                    ' ReDim with bound value.Length allocates value.Length + 1 bytes. The
-                    ' stored buffer is therefore one byte longer than the assigned array, and
-                    ' its last byte stays zero.
-                    ReDim Me._image(value.Length)
+                    ' ReDim takes the upper bound, so bound value.Length - 1 allocates exactly
+                    ' value.Length bytes.
+                    ReDim Me._image(value.Length - 1)
                 ElseIf (Me._image.Length <> value.Length) Then
-                    ReDim Me._image(value.Length)
+                    ReDim Me._image(value.Length - 1)
                 End If
                 ' The data is copied, so later changes to the caller's array do not reach this
                 ' object.
@@ -792,9 +791,8 @@ Public MustInherit Class ZallaTixApi
         region_image.ImageSize = region_raw._size
 
         If region_image.ImageSize > 0 Then
-            ' Bound _size allocates _size + 1 bytes. Exactly _size bytes are copied from the
-            ' unmanaged pointer, and the last byte stays zero.
-            Dim img_buffer(region_raw._size) As Byte
+            ' Bound _size - 1 allocates _size bytes, all copied from the unmanaged pointer.
+            Dim img_buffer(region_raw._size - 1) As Byte
 
             System.Runtime.InteropServices.Marshal.Copy(region_raw._image, img_buffer, 0, region_raw._size)
             region_image.ImageData = img_buffer

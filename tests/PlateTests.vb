@@ -111,7 +111,7 @@ Public Class PlateTests
         Assert.Equal(0, e0.AnalyticsInfo.VehicleDirection)
         With e0.ImageInfo
             Assert.Equal({JPEG_FORMAT, W, H, Far.Length}, {CInt(.ImageFormat), .ImageWidth, .ImageHeight, .ImageSize})
-            Assert.Equal(Far, .ImageData.Take(Far.Length))
+            Assert.Equal(Far, .ImageData)
         End With
     End Sub
 

@@ -55,6 +55,7 @@ Public Class ResultTests
         Assert.False(small.Equals(Image(RGB_FORMAT, {1, 2, 3}, 3, 1)))
         Dim copy = CType(small.Clone(), ZalvinorImageInfo)
         Assert.True(copy.Equals(small))
+        Assert.Equal(New Byte() {1, 2, 3}, copy.ImageData)
         copy.ImageData(0) = 9
         Assert.Equal(1, small.ImageData(0))
     End Sub

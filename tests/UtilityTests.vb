@@ -69,6 +69,7 @@ Public Class UtilityTests
         Dim frame = MakeRgb(40, 30, Function(x, y) New Byte() {CByte(x), CByte(y), 7})
         Dim cut = ZallaTixApi.util_get_image_region_rgb(Image(RGB_FORMAT, frame, 40, 30), {10, 5, 19, 14})
         Assert.Equal({10, 10, 300, RGB_FORMAT}, {cut.ImageWidth, cut.ImageHeight, cut.ImageSize, CInt(cut.ImageFormat)})
+        Assert.Equal(300, cut.ImageData.Length)
         Assert.Equal({10, 5, 7}, Pixel(cut, 0, 0))
         Assert.Equal({19, 14, 7}, Pixel(cut, 9, 9))
         Dim outside = ZallaTixApi.util_get_image_region_rgb(Image(RGB_FORMAT, frame, 40, 30), {30, 20, 40, 29})
