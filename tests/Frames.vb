@@ -36,7 +36,7 @@ Friend Module Frames
     ' The RGB pixels of a JPEG file under data/.
     Public Function RgbOf(name As String, width As Integer, height As Integer) As Byte()
         Dim jpeg = Data(name)
-        Return ReadJpeg(jpeg, jpeg.Length, width, height).ImageData.Take(3 * width * height).ToArray()
+        Return ReadJpeg(jpeg, jpeg.Length, width, height).ImageData
     End Function
 
     ' An RGB frame in another raw format (full-range YUV; chroma from each cell's first pixel).
