@@ -375,12 +375,7 @@ Public NotInheritable Class ZalvinorAlprApi
                                             str_plate_source As String,
                                             str_plate_replacement As String,
                                             b_enabled As Boolean) As Integer
-        ' The Boolean is turned into an explicit 1 or 0 for the native int parameter.
-        Dim status As Integer = 1
-        If b_enabled = False Then
-            status = 0
-        End If
-        Return ocrAddPlateException(id_ocr, str_plate_source, str_plate_replacement, status)
+        Return ocrAddPlateException(id_ocr, str_plate_source, str_plate_replacement, bool_to_int(b_enabled))
     End Function
 
     Public Function configure_multiplate_reader(id_ocr As Integer, min_num_occurrences As Integer, max_num_occurrences As Integer, mp_recognition_timeout As Integer, mp_index_return_plate_sample As Integer) As Integer
@@ -646,8 +641,8 @@ Public NotInheritable Class ZalvinorAlprApi
         ' tImageDataRaw carries a pointer rather than an array, so the pixels are copied into
         ' unmanaged memory. The copied length comes from ImageData.Length, and _size is taken
         ' separately from ImageSize. ImageData must not be Nothing.
-        src_image_raw._image = Marshal.AllocHGlobal(CInt(image_info.ImageData.Length))
-        Marshal.Copy(image_info.ImageData, 0, src_image_raw._image, CInt(image_info.ImageData.Length))
+        src_image_raw._image = Marshal.AllocHGlobal(image_info.ImageData.Length)
+        Marshal.Copy(image_info.ImageData, 0, src_image_raw._image, image_info.ImageData.Length)
 
         Dim analytics_raw As New tAnalyticsRaw
 

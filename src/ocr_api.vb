@@ -256,11 +256,10 @@ Public Class ZalvinorPlateInfo
     Public Shared Function FormatArabicPlateNumber(ByVal str_plate_number As String, ByVal b_switch As Boolean) As String
 
 
-        Dim _str_plate_number As String = str_plate_number
         Dim _start_index As Integer = -1
 
-        For i = 0 To _str_plate_number.Length - 1
-            Dim character As Integer = AscW(_str_plate_number.Chars(i))
+        For i = 0 To str_plate_number.Length - 1
+            Dim character As Integer = AscW(str_plate_number.Chars(i))
             If (character < &H660 Or character > &H669) Then
                 ' The first character outside the digit range ends the number part. If that is
                 ' the very first character, the number part is empty and only the letters are
@@ -271,11 +270,8 @@ Public Class ZalvinorPlateInfo
         Next
 
         If (_start_index > -1) Then
-            Dim _str_number As String = ""
-            Dim _str_letters As String = ""
-
-            _str_number = _str_plate_number.Substring(0, _start_index)
-            _str_letters = _str_plate_number.Substring(_start_index)
+            Dim _str_number As String = str_plate_number.Substring(0, _start_index)
+            Dim _str_letters As String = str_plate_number.Substring(_start_index)
             If (b_switch) Then
                 Return (_str_number & StrReverse(_str_letters))
             Else

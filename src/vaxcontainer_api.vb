@@ -132,12 +132,8 @@ Public NotInheritable Class ZalvinorContainerApi
                                          ByVal read_code_layout As Integer) As Integer
 
         ' The engine takes the flag as 1 or 0, and the trailing reserved argument is always 0.
-        Dim _read_size_type_code As Integer = 0
-        If read_size_type_code Then
-            _read_size_type_code = 1
-        End If
         Return ocrContainerInitialize(containers_code, same_code_delay, min_digits_height, max_digits_height, _
-                                      ocr_complexity, _read_size_type_code, read_code_layout, 0)
+                                      ocr_complexity, Me.bool_to_int(read_size_type_code), read_code_layout, 0)
     End Function
 
     Public Function shutdown_containers() As Integer
