@@ -745,26 +745,26 @@ Public NotInheritable Class ZalvinorAlprApi
         ''' ByValTStr embeds a fixed 128-slot character buffer inline in the structure instead
         ''' of a pointer. On the way back, the string is read up to the first terminator.
         ''' </summary>
-        <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=128)>
+        <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=ZALVINOR_STRING_BUFFER)>
         Public _plate_number_ascii As String
 
         <MarshalAs(UnmanagedType.ByValArray, SizeConst:=256)>
         Public _plate_number_unicode As Byte()
 
-        <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=128)>
+        <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=ZALVINOR_STRING_BUFFER)>
         Public _plate_country As String
 
-        <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=128)>
+        <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=ZALVINOR_STRING_BUFFER)>
         Public _plate_state As String
 
-        <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=128)>
+        <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=ZALVINOR_STRING_BUFFER)>
         Public _plate_category As String
 
         ''' <summary>
         ''' ByValArray gives a fixed run of 128 doubles inline. The marshalled array always has
         ''' exactly this length.
         ''' </summary>
-        <MarshalAs(UnmanagedType.ByValArray, SizeConst:=128)>
+        <MarshalAs(UnmanagedType.ByValArray, SizeConst:=ZALVINOR_STRING_BUFFER)>
         Public _character_read_confidence() As Double
 
         Public _plate_read_confidence As Double
@@ -795,11 +795,11 @@ Public NotInheritable Class ZalvinorAlprApi
     Private Class tAnalyticsRaw
         Public _vehicle_direction As Integer
         Public _vehicle_speed As Double
-        <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=128)>
+        <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=ZALVINOR_STRING_BUFFER)>
         Public _vehicle_make As String
-        <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=128)>
+        <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=ZALVINOR_STRING_BUFFER)>
         Public _vehicle_model As String
-        <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=128)>
+        <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=ZALVINOR_STRING_BUFFER)>
         Public _vehicle_color As String
 
         Sub New()

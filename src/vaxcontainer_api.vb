@@ -79,13 +79,13 @@ Public NotInheritable Class ZalvinorContainerApi
         ''' at 896 and 904, the three Integers at 912 to 923, and the four-element box at 924 to
         ''' 939. Pack 8 then pads the whole structure to 944 bytes.
         ''' </summary>
-        <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=128)> Public _container_code As String
-        <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=128)> Public _owner_code As String
-        <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=128)> Public _serial_code As String
-        <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=128)> Public _size_type_code As String
-        <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=128)> Public _owner_company As String
-        <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=128)> Public _owner_city As String
-        <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=128)> Public _owner_country As String
+        <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=ZALVINOR_STRING_BUFFER)> Public _container_code As String
+        <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=ZALVINOR_STRING_BUFFER)> Public _owner_code As String
+        <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=ZALVINOR_STRING_BUFFER)> Public _serial_code As String
+        <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=ZALVINOR_STRING_BUFFER)> Public _size_type_code As String
+        <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=ZALVINOR_STRING_BUFFER)> Public _owner_company As String
+        <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=ZALVINOR_STRING_BUFFER)> Public _owner_city As String
+        <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=ZALVINOR_STRING_BUFFER)> Public _owner_country As String
         Public _read_confidence As Double
         Public _average_digits_height As Double
         Public _control_digit As Integer
